@@ -398,6 +398,7 @@ Namespace BExXMLServices
             End If
 
             BExTrace.Write(lTraceInfo & "Err:" & ex.ToString)
+            mLastException = ex
 
             If BExTrace.TrcBatch.TraceVerbose Then
 

@@ -283,7 +283,7 @@ Public Class BExXMLDoc
                     ' Each argument key must have the form "namespace:name". For example,
                     ' "ns:mode" gives namespace "ns" and name "mode". A key without a colon fails
                     ' at index 1, and the error is rethrown as BExXMLServiceException.
-                    For Each LKVP As DictionaryEntry In iArgs
+                    For Each LKVP As DictionaryEntry In iArgs.Keys
                         Dim lNS As String = CStr(LKVP.Key).Split(CChar(":"))(0)
                         Dim lKey As String = CStr(LKVP.Key).Split(CChar(":"))(1)
                         lXSLTP.addParameter(lKey, LKVP.Value, lNS)

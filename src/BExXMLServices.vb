@@ -87,7 +87,7 @@ Namespace BExXMLServices
                 filepath = BExFileServices.ResolveFilename(filepath.Substring("\\".Length))
                 result = New FileStream(filepath, FileMode.Open, FileAccess.Read, FileShare.Read)
             ElseIf absoluteUri.IsFile AndAlso filepath.StartsWith("file:///") Then
-                filepath = filepath.Substring("file:///".Length)
+                filepath = absoluteUri.LocalPath
                 result = New FileStream(filepath, FileMode.Open, FileAccess.Read, FileShare.Read)
 
             Else
@@ -145,6 +145,8 @@ Namespace BExXMLServices
         End Sub
 
         Public Sub New(ByVal iBEXArgList As BExXSLTArgumentList)
+            ' The copy shares the temp file names, so every line of a rule maps a name to one key.
+            FileNameDic = iBEXArgList.FileNameDic
             Dim d As DictionaryEntry
             For Each d In iBEXArgList.Keys
                 Try

@@ -29,4 +29,19 @@ Public Partial Class HTMLDOMServices
         End Try
     End Function
 
+    ''' <summary>
+    ''' The attribute's text, or iDefault when the element has no such attribute. Failures are
+    ''' traced, not thrown.
+    ''' </summary>
+    Public Shared Function GetAttributeSafeString(ByVal iObj As Object, ByVal iAttrName As String, ByVal iDefault As String) As String
+        Try
+            Dim lValue As Object = CType(iObj, IHTMLElement).getAttribute(iAttrName, 0)
+            If lValue Is Nothing Then Return iDefault
+            Return CStr(lValue)
+        Catch ex As Exception
+            BExTrace.WriteException("DomGetAttrSafeString" & iAttrName, ex)
+            Return iDefault
+        End Try
+    End Function
+
 End Class
