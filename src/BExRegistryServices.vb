@@ -4,7 +4,7 @@ Namespace BExCommon
 
     Public Class BExRegistryServices
 
-        Public Const cRegistryRoot As String = "Software\BExCommon\"
+        Private Const cRegistryRoot As String = "Software\BExCommon\"
 
         ''' <summary>
         ''' Reads the value iName of the key HKEY_CURRENT_USER\Software\BExCommon\iSection as a

@@ -80,7 +80,7 @@ Public Class DocumentTests
     <Fact>
     Public Sub J9_AlwaysReloadFiles_InRegistry_LoadsAFreshDocumentEachCall()
         WriteFile("r.xml", "<r/>")
-        Dim lSection As String = BExRegistryServices.cRegistryRoot & "BEX"
+        Dim lSection As String = "Software\BExCommon\BEX"
         Try
             Microsoft.Win32.Registry.CurrentUser.CreateSubKey(lSection).SetValue("AlwaysReloadFiles", "true")
             GetType(BExXMLDocDictionary).TypeInitializer.Invoke(Nothing, Nothing)

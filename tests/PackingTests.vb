@@ -56,6 +56,7 @@ Public Class PackingTests
         Assert.Equal("true", lEl.getAttribute(BExXMLDoc.cHASATTRPACKAttributeName, 0))
 
         lEl.setAttribute("n", "42", 1)
+        Assert.Equal("", BExXMLDoc.getPackedAttributeStringValue(lEl, "n"))
         lEl.setAttribute("bad", "4x", 1)
         Assert.Equal(42, HTMLDOMServices.GetAttributeSafeInt(lEl, "n", 7))
         Assert.Equal(7, HTMLDOMServices.GetAttributeSafeInt(lEl, "missing", 7))
