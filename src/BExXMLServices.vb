@@ -32,7 +32,7 @@ Namespace BExXMLServices
             BExTrace.WriteLine("$BExXMLServices_BExXMLResolver.vb:Overrides Function GetEntity(ByVal absoluteUri As Uri, ByVal role As String, ByVal ofObjectToReturn As Type):40$ resolving " & absoluteUri.ToString)
 
             Dim result As Object
-            Dim filepath As String = absoluteUri.AbsoluteUri
+            Dim filepath As String = absoluteUri.OriginalString
 
             If filepath.StartsWith("file://") AndAlso Not filepath.StartsWith("file:///") Then
                 filepath = BExFileServices.ResolveFilename(mContextDir & filepath.Substring("file://".Length))

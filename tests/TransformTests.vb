@@ -17,13 +17,13 @@ Public Class TransformTests
 
     <Fact>
     Public Sub J3_Resolver_ContextAndRootURIs_FilesAndCachedScratchDocuments()
-        WriteFile("ctx/c.xml", "<c>context</c>")
-        WriteFile("r.xml", "<r>root</r>")
+        WriteFile("ctx/Ctx.xml", "<c>context</c>")
+        WriteFile("Root.xml", "<r>root</r>")
         Dim lScratch As BExXMLDoc = Doc("<s>scratch</s>")
         Dim lArgs As New BExXSLTArgumentList
         lArgs.AddParam("CONTEXTDIR", "ctx/")
         lArgs.AddXMLDoc("scratchkey", lScratch)
-        Dim lXsl As BExXMLDoc = Doc(Xsl("<o><xsl:value-of select=""document('bwcontexturi://c.xml')/c""/>|<xsl:value-of select=""document('bwrooturi://r.xml')/r""/>|" &
+        Dim lXsl As BExXMLDoc = Doc(Xsl("<o><xsl:value-of select=""document('bwcontexturi://Ctx.xml')/c""/>|<xsl:value-of select=""document('bwrooturi://Root.xml')/r""/>|" &
                                        "<xsl:value-of select=""document(concat('bwrooturi://', $scratchkey))/s""/></o>", "scratchkey"))
         Assert.Equal("<o>context|root|scratch</o>", Doc("<in/>").Transform(lXsl, lArgs).OuterXml)
 
