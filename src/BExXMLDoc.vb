@@ -355,9 +355,6 @@ Public Class BExXMLDoc
         Dim lXSLT As XslTransform = New XslTransform()
         Dim lXMLResolver As XmlResolver = BExXThree.theResolver(iArgs)
         lXSLT.Load(iXSL, lXMLResolver, Me.GetType().Assembly.Evidence)
-        Dim lResult As XmlReader
-        lResult = lXSLT.Transform(Me, iArgs, lXMLResolver)
-        Me.Load(lResult)
         Dim lSW As New StringWriter
         Dim lXW As New XmlTextWriter(lSW)
         lXSLT.Transform(Me, iArgs, lXW, lXMLResolver)

@@ -75,8 +75,8 @@ Public Class TransformTests
         Assert.Same(lDoc, lDoc.TransformInplace(lXsl, lArgs))
         Assert.Equal("<o>new1</o>", lDoc.OuterXml)
         lDoc = Doc("<in>2</in>")
-        lDoc.TransformInplace2(lXsl, lArgs)
-        Assert.Equal("<o>new</o>", lDoc.OuterXml)
+        Assert.Same(lDoc, lDoc.TransformInplace2(lXsl, lArgs))
+        Assert.Equal("<o>new2</o>", lDoc.OuterXml)
 
         WriteFile("rules/one.txt", "msxsl RULEINPUT up.xsl -o RULEOUTPUT")
         WriteFile("rules/up.xsl", Xsl("<up><xsl:value-of select='/in'/></up>"))
