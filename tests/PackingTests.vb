@@ -31,6 +31,25 @@ Public Class PackingTests
     End Sub
 
     <Fact>
+    Public Sub J10_UnPack_OfTextThatDoesNotParse_IsTracedWithLineNumbers()
+        Dim lDoc As BExXMLDoc = BiDoc("<h SAPBWPACK='" & EscapingServices.EncStringUTF7("<a>" & vbLf & "</b>") & "'/>")
+        Dim lTrace As New StringWriter
+        Dim lListener As New TextWriterTraceListener(lTrace)
+        Dim lLevel As TraceLevel = BExTrace.TrcApp.Level
+        Trace.Listeners.Add(lListener)
+        BExTrace.TrcApp.Level = TraceLevel.Info
+        Try
+            lDoc.UnPackXML_PACKIT()
+        Finally
+            BExTrace.TrcApp.Level = lLevel
+            Trace.Listeners.Remove(lListener)
+        End Try
+        Assert.Equal("<h SAPBWPACK="""" />", lDoc.DocumentElement.InnerXml)
+        Assert.Contains("1: <a>" & Environment.NewLine & "2: </b>", lTrace.ToString())
+        Assert.Contains("Unpack Failed", lTrace.ToString())
+    End Sub
+
+    <Fact>
     Public Sub J11_PackedAttributeStrings()
         Dim lPacked As String = BExXMLDoc.packAttribute("<a>ü & b</a>")
         Assert.True(BExXMLDoc.isPackedAttribute(lPacked))

@@ -45,13 +45,14 @@ Public Class RuleTests
         Assert.Null(BExXSLCommand.GetCommand("xcopy a b", "d/", lEnv))
         Assert.Equal(BExXSLCommand.XSLCmdTypes.copy, BExXSLCommand.GetCommand("copy a b", "d/", lEnv).cmdType)
 
-        Dim lCmd As BExXSLCommand = BExXSLCommand.GetCommand("msxsl2nonxml  In.xml  T.xsl -x -o RULEOUTPUT p='a b' e='' kept=line", "d/", lEnv)
+        Dim lCmd As BExXSLCommand = BExXSLCommand.GetCommand("msxsl2nonxml  In.xml  T.xsl -x -o RULEOUTPUT p='a' q=b=c e='' kept=line", "d/", lEnv)
         Assert.Equal(BExXSLCommand.XSLCmdTypes.xslt, lCmd.cmdType)
         Assert.Equal(BExXMLDoc.ENUMXSLTransformationType.NONXML, lCmd.NonXMLOutput)
         Assert.Equal("d/In.xml", lCmd.input)
         Assert.Equal("d/T.xsl", lCmd.xsl)
         Assert.Equal("result", lCmd.output)
-        Assert.Equal("'a", lCmd.args.GetParam("p", ""))
+        Assert.Equal("a", lCmd.args.GetParam("p", ""))
+        Assert.Equal("b", lCmd.args.GetParam("q", ""))
         Assert.Equal("", lCmd.args.GetParam("e", ""))
         Assert.Equal("env", lCmd.args.GetParam("kept", ""))
 
