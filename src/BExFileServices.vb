@@ -64,14 +64,15 @@ Namespace BExCommon
         End Function
 
         ''' <summary>
-        ''' Called after a load failed: True when the file is there to be read again.
+        ''' Called after a load failed: True when a fresher copy of the file can be had to read
+        ''' again. Here there is none, so a failed load is never retried.
         ''' </summary>
         Public Shared Function forceReloadFile(ByVal iKey As String) As Boolean
             Return forceReloadFileFN(ResolveFilename(iKey))
         End Function
 
         Public Shared Function forceReloadFileFN(ByVal iFullFn As String) As Boolean
-            Return File.Exists(iFullFn)
+            Return False
         End Function
 
         Public Shared Function GetScratchFilename(ByVal iExtension As String) As String

@@ -32,6 +32,7 @@ Namespace BExXMLServices
         Public argstrings As String()
 
         Private Sub New(ByVal iCmdline As String, ByVal iContext As String, ByVal iEnvArgs As BExXSLTArgumentList)
+            cmdline = iCmdline
             XSLCmdParse(iCmdline, iContext, iEnvArgs)
         End Sub
 

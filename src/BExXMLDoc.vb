@@ -200,7 +200,7 @@ Public Class BExXMLDoc
             If BExFileServices.forceReloadFile(fn) Then
                 MyBase.Load(fn)
             End If
-            BExXThree.StdException("XMLException", e, fn)
+            BExXThree.StdException("XMLException", e, BExFileServices.ResolveFilename(fn))
         End Try
         ' This assignment goes through the URN setter. That caches the document under the
         ' unresolved name fn and clears OrigOnDisk when the key changes.
@@ -280,12 +280,12 @@ Public Class BExXMLDoc
                     lXSL.loadXML(iXSL.OuterXml)
                     lXSLT.stylesheet = lXSL
                     Dim lXSLTP As MSXML2.IXSLProcessor = lXSLT.createProcessor
-                    ' Each argument key must have the form "namespace:name". For example,
-                    ' "ns:mode" gives namespace "ns" and name "mode". A key without a colon fails
-                    ' at index 1, and the error is rethrown as BExXMLServiceException.
+                    ' Each argument key must have the form "namespace:name", split at its last
+                    ' colon. For example, "ns:mode" gives namespace "ns" and name "mode". A key
+                    ' without a colon fails, and the error is rethrown as BExXMLServiceException.
                     For Each LKVP As DictionaryEntry In iArgs.Keys
-                        Dim lNS As String = CStr(LKVP.Key).Split(CChar(":"))(0)
-                        Dim lKey As String = CStr(LKVP.Key).Split(CChar(":"))(1)
+                        Dim lNS As String = CStr(LKVP.Key).Substring(0, CStr(LKVP.Key).LastIndexOf(":"c))
+                        Dim lKey As String = CStr(LKVP.Key).Substring(CStr(LKVP.Key).LastIndexOf(":"c) + 1)
                         lXSLTP.addParameter(lKey, LKVP.Value, lNS)
                     Next
                     lXSLTP.input = lXML
@@ -832,15 +832,15 @@ Public Class BExXMLDoc
                         Try
                             lX.InnerXml = "<abc/>"
                             lX.InnerXml = lV
-                            ' Only the first top-level node of the decoded content is moved back
-                            ' onto the element.
-                            lA.OwnerElement.PrependChild(lX.FirstChild)
                             If Not lX.FirstChild Is Nothing AndAlso lX.FirstChild.NodeType = XmlNodeType.Element AndAlso lX.FirstChild.LocalName = "attribute" Then
                                 Dim lAttributeElement As XmlElement = CType(lX.FirstChild, XmlElement)
                                 If lAttributeElement.HasAttribute("name") = False OrElse lAttributeElement.GetAttribute("name") = String.Empty Then
                                     lAttributeElement.SetAttribute("name", lA.Name)
                                 End If
                             End If
+                            ' Only the first top-level node of the decoded content is moved back
+                            ' onto the element.
+                            lA.OwnerElement.PrependChild(lX.FirstChild)
                         Catch e As Exception
                             BExTrace.WriteLineNumber(lV, TraceLevel.Info)
                             BExTrace.WriteException("Unpack Attribute Failed", e)

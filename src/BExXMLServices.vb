@@ -151,8 +151,8 @@ Namespace BExXMLServices
             For Each d In iBEXArgList.Keys
                 Try
                     Dim key As String = CType(d.Key, String)
-                    Dim name As String = key.Split(":"c)(1)
-                    Dim nsuri As String = key.Split(":"c)(0)
+                    Dim name As String = key.Substring(key.LastIndexOf(":"c) + 1)
+                    Dim nsuri As String = key.Substring(0, key.LastIndexOf(":"c))
                     Call AddParam(name, nsuri, CType(d.Value, String))
                 Catch ex As Exception
                     Call BExTrace.WriteException("$ ", ex)

@@ -63,9 +63,9 @@ Public Class BExXMLShared
 
   Public Shared Function importAsFirstChild(ByVal iNode As XmlElement, _
                                             ByRef iNewChild As XmlNode) As XmlNode
-    ' InsertBefore with a Nothing reference appends, so the deep copy becomes the last child of
-    ' iNode. iNewChild itself stays where it is.
-    Return iNode.InsertBefore(iNode.OwnerDocument.ImportNode(iNewChild, True), Nothing)
+    ' The deep copy becomes the first child of iNode (with no children, its only one).
+    ' iNewChild itself stays where it is.
+    Return iNode.InsertBefore(iNode.OwnerDocument.ImportNode(iNewChild, True), iNode.FirstChild)
   End Function
 
   ' Replace node with a new node with nodeTypeText with the provided text
@@ -307,19 +307,19 @@ Public Class BExXMLShared
 
   Private Shared Function EvalOpMul(ByRef iStr As String) As Boolean
     Dim lResult As Boolean = False
-    ' An optional "-" is folded into the left operand. In "5-2*3" the match is "-2*3", which
-    ' writes "-6" and leaves "5-6"; the add pass then turns that into "-1". "\" truncates toward
-    ' zero, and a zero divisor throws DivideByZeroException out of EvalXPATH.
-    Dim lPattern As String = "(-)?(\d+)([*/])(\d+)"
+    ' A "-" in front of the product stays where it is. In "5-2*3" the match is "2*3", which
+    ' writes "6" and leaves "5-6"; the add pass then turns that into "-1". A left operand that
+    ' follows "*" or "/" waits for the product before it. "\" truncates toward zero, and a zero
+    ' divisor throws DivideByZeroException out of EvalXPATH.
+    Dim lPattern As String = "(?<![*/\d])(\d+)([*/])(\d+)"
     Dim lRegEx As New Regex(lPattern)
     Dim lMatch As Match
 
     lMatch = lRegEx.Match(iStr)
     While lMatch.Success
-      Dim lSign As Integer = If(lMatch.Groups(1).Value = "-", -1, 1)
-      Dim lNumber As Integer = lSign * Integer.Parse(lMatch.Groups(2).Value)
-      Dim lOp As String = lMatch.Groups(3).Value
-      Dim lNumber2 As Integer = Integer.Parse(lMatch.Groups(4).Value)
+      Dim lNumber As Integer = Integer.Parse(lMatch.Groups(1).Value)
+      Dim lOp As String = lMatch.Groups(2).Value
+      Dim lNumber2 As Integer = Integer.Parse(lMatch.Groups(3).Value)
 
       Dim lValue As Integer
       Select Case lOp
@@ -363,8 +363,8 @@ Public Class BExXMLShared
       Dim lAfter As String = iStr.Substring(lMatch.Groups(0).Index + lMatch.Length)
 
       ' A sum is skipped when * or / touches it, to keep precedence. In "(2)*3+4" the "3+4" is
-      ' left alone until the product is formed. A "-" before the left operand makes that operand
-      ' negative, which the second pattern handles.
+      ' left alone until the product is formed. A "-" before the left operand is either a sign,
+      ' which the second pattern handles, or an operator whose left side is taken first.
       If Not lBefore.EndsWith("-") AndAlso _
          Not lBefore.EndsWith("*") AndAlso _
          Not lBefore.EndsWith("/") AndAlso _
@@ -390,12 +390,14 @@ Public Class BExXMLShared
         lMatch = lRegEx.Match(iStr, lMatch.Index)
 
       Else
-        lMatch = lRegEx.Match(iStr, lMatch.Index + 1)
+        ' The search goes on from the operator, past the left number.
+        lMatch = lRegEx.Match(iStr, lMatch.Groups(2).Index)
       End If
     End While
 
     ' should remove -(-13)-(-14+15) but avoid -(-13)*(28-(-14+15)/(2-1)
-    lPattern = "-(\d+)([+-])(\d+)"
+    ' A "-" after a number or ")" is an operator, not a sign.
+    lPattern = "(?<![\d)])-(\d+)([+-])(\d+)"
     lRegEx = New Regex(lPattern)
     lMatch = lRegEx.Match(iStr)
     While lMatch.Success
@@ -947,6 +949,8 @@ Public Class BExXMLShared
     Dim lToCloneXmlAttribute As XmlAttribute
     Dim lNewXmlAttribute As XmlAttribute
     For Each lToCloneXmlAttribute In iToCloneXmlElement.Attributes
+      ' Namespace declarations are not copied; the writer declares the copies' namespaces.
+      If lToCloneXmlAttribute.NamespaceURI = "http://www.w3.org/2000/xmlns/" Then Continue For
       lNewXmlAttribute = CloneXmlAttributeFromReference(iReferenceNamespaceXmlelement, lToCloneXmlAttribute, iKeepPrefix, iKeepNamespace, iPrefixesAndNamespacesAffectAttributes)
       ' Only LocalName, NamespaceURI and Value of the clone are passed on, not its Prefix.
       lNewXmlElement.SetAttribute(lNewXmlAttribute.LocalName, lNewXmlAttribute.NamespaceURI, lNewXmlAttribute.Value)
@@ -1226,8 +1230,8 @@ Public Class BExXMLShared
           ' the following constitute special tags to handle attributes
           If i.StartsWith("@") Then
             XPNodeType = EnumXPNodeType.attribute
-            ' Element holds the name without "@", so Str and StrCompact return the bare name as
-            ' well.
+            ' Element holds the name without "@", so StrCompact returns the bare name as well;
+            ' Str gives the "@" back.
             mStrElement = i.Substring(1) 'remove @
           Else
             XPNodeType = EnumXPNodeType.node
@@ -1306,7 +1310,9 @@ Public Class BExXMLShared
         Get
           ' Rebuilds the step as parsed, with predicate and count, e.g. "item[@k='1'][2]".
           ' MakeNodeSafe selects with this form.
-          If mAttribString = String.Empty Then
+          If IsAttribute Then
+            Return "@" & mStrElement
+          ElseIf mAttribString = String.Empty Then
             Return mStrElement & mStrCount
           Else
             Return mStrElement & "[" & mAttribString & "]" & mStrCount

@@ -94,8 +94,12 @@ Public Class DocumentTests
 
     <Fact>
     Public Sub J13_ErrorPage_ShowsTheLastFailure()
+        WriteFile("bad.xml", "<bad><x></bad>")
         Dim lDoc As New BExXMLDoc
-        Dim lEx As Exception = Assert.Throws(Of BExXMLServiceException)(Sub() lDoc.Load(XmlReader.Create(New StringReader("<a><b></a>"))))
+        Dim lEx As Exception = Assert.Throws(Of BExXMLServiceException)(Sub() lDoc.LoadFile("bad.xml"))
+        Assert.Contains("Filename=" & Path.Combine(Root, "bad.xml"), lEx.Message)
+        Assert.IsType(Of XmlException)(lEx.InnerException)
+        Assert.Contains("Filename=" & Path.Combine(Root, "bad.xml"), Assert.Throws(Of BExXMLServiceException)(Sub() lDoc.Load("bad.xml")).Message)
         Dim lHTML As String = BExXThree.ErrorHTML()
         Assert.Contains("<br>Message: " & lEx.InnerException.Message, lHTML)
 

@@ -10,7 +10,7 @@ Public Class PackingTests
 
     <Fact>
     Public Sub J10_PackXML_ThenUnPackXML_GivesBackTheIslands()
-        Dim lDoc As BExXMLDoc = BiDoc("<h><bi:PACKIT><i a='1'>t ü</i></bi:PACKIT></h><x/><bi:PACKITPREVSIB>a</bi:PACKITPREVSIB><bi:PACKITPREVSIB><b/></bi:PACKITPREVSIB><e><bi:PACKITATTR name='t'><v>1</v></bi:PACKITATTR></e><f><bi:PACKITATTR><w/></bi:PACKITATTR></f>")
+        Dim lDoc As BExXMLDoc = BiDoc("<h><bi:PACKIT><i a='1'>t ü</i></bi:PACKIT></h><x/><bi:PACKITPREVSIB>a</bi:PACKITPREVSIB><bi:PACKITPREVSIB><b/></bi:PACKITPREVSIB><e><bi:PACKITATTR name='t'><v>1</v></bi:PACKITATTR></e><f><bi:PACKITATTR><w/></bi:PACKITATTR></f><td><bi:PACKITATTR name='title'><attribute>x ü</attribute></bi:PACKITATTR></td>")
         lDoc.PackXML()
         Assert.Empty(lDoc.GetElementsByTagName("*", BExX3Const.BINamespaceURI))
         Dim lPacked As String = lDoc.DocumentElement.InnerXml
@@ -23,6 +23,7 @@ Public Class PackingTests
         Assert.Equal("PACKITPREVSIB", lRoot.ChildNodes(2).LocalName)
         Assert.Equal("a<b />", lRoot.ChildNodes(2).InnerXml)
         Assert.Equal("<e><v>1</v></e><f><w /></f>", lRoot.SelectSingleNode("e").OuterXml & lRoot.SelectSingleNode("f").OuterXml)
+        Assert.Equal("<td><attribute name=""title"">x ü</attribute></td>", lRoot.SelectSingleNode("td").OuterXml)
     End Sub
 
     <Fact>

@@ -92,6 +92,7 @@ Public Class RuleTests
         Dim lCmdXml As New XmlDocument
         lCmdXml.Load(Path.Combine(lDir, "trace.cmd.xml"))
         Assert.Equal("rules/a.xsl", lCmdXml.DocumentElement.ChildNodes(1).InnerText)
+        Assert.Equal("msxsl in.xml rules/a.xsl -o out.xml", lCmdXml.DocumentElement.LastChild.InnerText)
         Assert.Equal(":p", CType(lCmdXml.DocumentElement.SelectSingleNode("*/*/*"), XmlElement).GetAttribute("KEY"))
         Assert.Contains("<y />", File.ReadAllText(Path.Combine(lDir, "trace.inp.xml")))
         Assert.Contains("<a>", File.ReadAllText(Path.Combine(lDir, "trace.xsl")) & File.ReadAllText(Path.Combine(lDir, "trace.out.xml")))

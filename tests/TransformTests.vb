@@ -59,10 +59,12 @@ Public Class TransformTests
     Public Sub J5_Transform_MSXML40_GivesTheStandardResult()
         Dim lArgs As New BExXSLTArgumentList
         lArgs.AddParam("p", "value")
-        Dim lXsl As BExXMLDoc = Doc(Xsl("<o p='{$p}'><xsl:copy-of select='/in/*'/></o>", "p"))
+        lArgs.AddParam("m", "urn:x:y", "M")
+        Dim lXsl As BExXMLDoc = Doc("<xsl:stylesheet version='1.0' xmlns:xsl='http://www.w3.org/1999/XSL/Transform' xmlns:u='urn:x:y' exclude-result-prefixes='u'><xsl:param name='p'/><xsl:param name='u:m'/>" &
+                                    "<xsl:template match='/'><o p='{$p}' m='{$u:m}'><xsl:copy-of select='/in/*'/></o></xsl:template></xsl:stylesheet>")
         Dim lIn As BExXMLDoc = Doc("<in><x>1</x></in>")
         Dim lMS As BExXMLDoc = lIn.Transform(lXsl, lArgs, BExXMLDoc.ENUMXSLTransformationType.MSXML40)
-        Assert.Equal("<o p=""value""><x>1</x></o>", lMS.DocumentElement.OuterXml)
+        Assert.Equal("<o p=""value"" m=""M""><x>1</x></o>", lMS.DocumentElement.OuterXml)
         Assert.Equal(lIn.Transform(lXsl, lArgs).DocumentElement.OuterXml, lMS.DocumentElement.OuterXml)
     End Sub
 

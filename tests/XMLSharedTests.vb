@@ -42,13 +42,13 @@ Public Class XMLSharedTests
         AlignChildren(lTarget, lSource)
         Assert.Equal("<e>1</e><f />", lTarget.InnerXml)
         Dim lImported As XmlNode = importAsFirstChild(lTarget, lSource.FirstChild.NextSibling)
-        Assert.Same(lImported, lTarget.LastChild)
+        Assert.Same(lImported, lTarget.FirstChild)
         Dim lReplaced As XmlNode = replaceNode(lTarget.FirstChild, lSource.SelectSingleNode("f"))
         Assert.Same(lTarget, lReplaced.ParentNode)
-        Assert.Equal("<f /><f /><e>1</e>", lTarget.InnerXml)
+        Assert.Equal("<f /><e>1</e><f />", lTarget.InnerXml)
 
         Dim lParent As XmlElement = Root("<p xmlns='urn:p'/>")
-        CopyExternalNodeAndAddBelow(lParent, CType(Root("<w xmlns:q='urn:q'><q:s k='v'>t<q:u>w</q:u></q:s></w>").FirstChild, XmlElement))
+        CopyExternalNodeAndAddBelow(lParent, Root("<q:s xmlns:q='urn:q' k='v'>t<q:u>w</q:u></q:s>"))
         Assert.Equal("<q:s k=""v"" xmlns:q=""urn:q"">t<q:u>w</q:u></q:s>", lParent.InnerXml)
         lParent = Root("<p xmlns='urn:p'/>")
         CopyExternalNodeAndAddBelow(lParent, CType(Root("<w xmlns:q='urn:q'><q:s><q:u/></q:s></w>").FirstChild, XmlElement), False, False)
@@ -118,6 +118,9 @@ Public Class XMLSharedTests
         Dim lRoot As XmlElement = Root("<r/>")
         SetXPATHCreating(lRoot, NoNS, "a/b[@k='1']/@v", "val")
         Assert.Equal("<r><a><b k=""1"" v=""val"" /></a></r>", lRoot.OuterXml)
+        Dim lX As XmlElement = Root("<r><x><v/></x></r>")
+        SetXPATHCreating(lX, NoNS, "x/@v", "2")
+        Assert.Equal("<r><x v=""2""><v /></x></r>", lX.OuterXml)
         SetXPATHCreating(lRoot, NoNS, "a/c", "<x>1</x>")
         SetXPATHCreating(lRoot, NoNS, "a/d", "1 < 2")
         Assert.Equal("<x>1</x>", lRoot.SelectSingleNode("a/c").InnerXml)
@@ -175,8 +178,10 @@ Public Class XMLSharedTests
     <Fact>
     Public Sub J18_EvalXPATH_ArithmeticInPredicates()
         Dim lArgs As New Hashtable
-        lArgs("$i") = "2"
-        Assert.Equal("item[3]/x[14]", EvalXPATH("item[$i+1]/x[2*(3+4)]", lArgs))
+        lArgs("$i") = "3"
+        Assert.Equal("item[4]/x[14]", EvalXPATH("item[$i+1]/x[2*(3+4)]", lArgs))
+        Assert.Equal("list/item[3]/@n", EvalXPATH("list/item[($i+1)*3/4]/@n", lArgs))
+        Assert.Equal("a[8][-10][4][3][0]", EvalXPATH("a[8-0*2][-12+2][(2)-1+3][(7)*3/7][(9)/3/4]", Nothing))
         Assert.Equal("a[-1][6][2][@k='1+2'][-3]", EvalXPATH("a[5-2*3][1+2+3][7/3][@k='1+2'][-3]", Nothing))
         Assert.Throws(Of DivideByZeroException)(Function() EvalXPATH("a[1/0]", Nothing))
     End Sub
@@ -187,15 +192,15 @@ Public Class XMLSharedTests
         Assert.True(lArgs.HasParam("b", ""))
         Assert.False(lArgs.HasParam("odd", ""))
         lArgs.AddParam("a", "3")
-        lArgs.AddParam("a", "n", "4")
+        lArgs.AddParam("a", "urn:n", "4")
         lArgs.AddFileParam("f", "c:\dir\f.xml")
         Assert.Equal("3", lArgs.GetParam("a", ""))
-        Assert.Equal("4", lArgs.GetParam("a", "n"))
+        Assert.Equal("4", lArgs.GetParam("a", "urn:n"))
         Assert.Equal("c:/dir/f.xml", lArgs.GetParam("f", ""))
 
         Dim lCopy As BExXSLTArgumentList = lArgs.GetCopy()
         lCopy.AddParam("c", "5")
-        Assert.Equal("4", lCopy.GetParam("a", "n"))
+        Assert.Equal("4", lCopy.GetParam("a", "urn:n"))
         Assert.False(lArgs.HasParam("c", ""))
 
         Dim lDoc As New BExXMLDoc
