@@ -17,7 +17,12 @@ Module Program
         Dim lDoc As New BExXMLDoc
         lDoc.LoadFile(iArgs(1))
         Dim lResult As BExXMLDoc = lDoc.TransformByRule(iArgs(0), New BExXSLTArgumentList(lParams.ToArray()))
-        Console.WriteLine(lResult.ToIndentString)
+        ' A msxsl2nonxml rule gives a BExTextDoc, whose text its own ToString returns.
+        If TypeOf lResult Is BExTextDoc Then
+            Console.WriteLine(CType(lResult, BExTextDoc).ToString())
+        Else
+            Console.WriteLine(lResult.ToIndentString)
+        End If
         Return 0
     End Function
 
