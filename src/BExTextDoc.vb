@@ -60,7 +60,8 @@ Public Class BExTextDoc
         iStringWriter.Flush()
         Me.Text = iStringWriter.GetStringBuilder().ToString()
 
-        BExFileServices.StringToFile("temp/testdirect.htm", Me.Text) ' to file for testing only
+        ' Written to a file only while the application trace is verbose, for testing.
+        If BExTrace.TrcApp.TraceVerbose Then BExFileServices.StringToFile("temp/testdirect.htm", Me.Text)
 
         MyBase.DocType = XMLDocType.NONXML
     End Sub

@@ -126,7 +126,7 @@ Namespace BExXMLServices
                         ' A quoted empty value '' becomes an empty string, and other single-quoted
                         ' values lose their quotes.
                         If sa(1) = "''" Then sa(1) = ""
-                        If sa(1).StartsWith("'") AndAlso sa(1).EndsWith("'") Then sa(1) = sa(1).Substring(1, sa(1).Length - 2)
+                        If sa(1).Length > 1 AndAlso sa(1).StartsWith("'") AndAlso sa(1).EndsWith("'") Then sa(1) = sa(1).Substring(1, sa(1).Length - 2)
                         ' Only parameters whose name contains "FILE" are rewritten here; all
                         ' others keep their text.
                         sa(1) = ReplaceStandardArgs(sa(1), args, sa(0))
@@ -262,8 +262,8 @@ Namespace BExXMLServices
         End Property
 
         ''' <summary>
-        ''' Runs the commands in order against the shared document dictionary. cmds must not be
-        ''' empty, because the last cmd is read after the loop.
+        ''' Runs the commands in order against the shared document dictionary. A rule that runs
+        ''' no xslt command gives back its RULEINPUT document.
         ''' </summary>
         Public Shared Function XMLExec(ByVal cmds As BExXMLCommands, ByVal iSource As BExXMLDoc, _
                          ByVal xArgs As BExXSLTArgumentList, Optional ByVal iNonXML As Boolean = False) As BExXMLDoc
@@ -272,15 +272,15 @@ Namespace BExXMLServices
 
             Dim cmd As BExXSLCommand = Nothing
 
-            Dim tempout As String = Nothing
+            Dim tempout As String = xArgs.GetParam("RULEINPUT", "")
             For Each cmd In cmds
                 XMLExec(cmd)
                 If cmd.cmdType = BExXSLCommand.XSLCmdTypes.xslt Then tempout = cmd.output
             Next
 
-            ' If the last command's args carry a non-empty RULEOUTPUT, the document under xArgs'
-            ' RULEOUTPUT is returned. Otherwise the output of the last xslt command is returned.
-            If cmd.args.GetParam("RULEOUTPUT", "") <> "" Then
+            ' If xArgs carry a non-empty RULEOUTPUT, the document under it is returned. Otherwise
+            ' the output of the last xslt command is returned.
+            If xArgs.GetParam("RULEOUTPUT", "") <> "" Then
                 Return Document(CStr(xArgs.XsltArgs.GetParam("RULEOUTPUT", "")))
             Else
                 Return Document(tempout)
@@ -370,14 +370,17 @@ Namespace BExXMLServices
                 End Try
 
                 Dim cCommands As New BExXMLCommands
-                While (iTR.Peek() >= 0)
-                    ' Every line is parsed with the rule file's directory as context. Lines that
-                    ' parse to Skip are dropped.
-                    cmd = BExXSLCommand.GetCommand(iTR.ReadLine(), BExFileServices.ExtractPath(fn), iArgs)
-                    If cmd Is Nothing Then Continue While
-                    cCommands.Add(cmd)
-                End While
-                iTR.Close()
+                Try
+                    While (iTR.Peek() >= 0)
+                        ' Every line is parsed with the rule file's directory as context. Lines
+                        ' that parse to Skip are dropped.
+                        cmd = BExXSLCommand.GetCommand(iTR.ReadLine(), BExFileServices.ExtractPath(fn), iArgs)
+                        If cmd Is Nothing Then Continue While
+                        cCommands.Add(cmd)
+                    End While
+                Finally
+                    iTR.Close()
+                End Try
 
                 Return BExXThree.XMLExec(cCommands, iSource, iArgs, iNonXML)
             End SyncLock

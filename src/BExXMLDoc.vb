@@ -192,13 +192,13 @@ Public Class BExXMLDoc
             e.ToString()
             BExTrace.Write("FileNotFoundException Filename:" & e.FileName & " " & e.ToString)
             If BExFileServices.forceReloadFile(fn) Then
-                MyBase.Load(fn)
+                MyBase.Load(BExFileServices.ResolveFilename(fn))
             End If
         Catch e As XmlException
             e.ToString()
             BExTrace.Write("XMLException Filename:" & fn & " " & e.ToString)
             If BExFileServices.forceReloadFile(fn) Then
-                MyBase.Load(fn)
+                MyBase.Load(BExFileServices.ResolveFilename(fn))
             End If
             BExXThree.StdException("XMLException", e, BExFileServices.ResolveFilename(fn))
         End Try
@@ -214,14 +214,16 @@ Public Class BExXMLDoc
     Public Overloads Sub Load(ByVal iXMLreader As XmlReader)
         Try
             MyBase.Load(iXMLreader)
-            ' On success the reader is closed here, so callers must not read from it afterwards.
-            iXMLreader.Close()
         Catch e As Xsl.XsltException
             BExTrace.WriteException("xsl.xsltException:", e)
             BExXThree.StdException("XMLException", e, "")
         Catch e As XmlException
             BExTrace.WriteException("XMLException Filename:", e)
             BExXThree.StdException("XMLException", e, "")
+        Finally
+            ' The reader is closed here, also on failure, so callers must not read from it
+            ' afterwards.
+            iXMLreader.Close()
         End Try
     End Sub
 
@@ -534,10 +536,10 @@ Public Class BExXMLDoc
     Shared cPACKAttrPrefixLength As Integer = cPACKAttrPrefix.Length
 
     ''' <summary>
-    ''' A Nothing argument throws on StartsWith.
+    ''' A Nothing argument, such as a missing attribute, is not packed.
     ''' </summary>
     Public Shared Function isPackedAttribute(ByVal iStr As String) As Boolean
-        Return iStr.StartsWith(cPACKAttrPrefix)
+        Return Not iStr Is Nothing AndAlso iStr.StartsWith(cPACKAttrPrefix)
     End Function
 
     Public Shared Function isPackedAttribute(ByVal iObj As IHTMLElement, ByVal iAttrName As String) As Boolean
@@ -572,10 +574,10 @@ Public Class BExXMLDoc
 
     Public Shared Function getPackedAttributeStringValue(ByVal iObj As IHTMLElement, ByVal iAttrName As String) As String
         Dim lAttrValue As String = CStr(iObj.getAttribute(iAttrName, 0))
-        ' The assert only reports. The check below still returns "" for a value that is not
-        ' packed.
+        ' The assert only reports. The check below still returns "" for a value that is missing
+        ' or not packed.
         Trace.Assert(isPackedAttribute(lAttrValue))
-        If Not lAttrValue.StartsWith(cPACKAttrPrefix) Then Return ""
+        If lAttrValue Is Nothing OrElse Not lAttrValue.StartsWith(cPACKAttrPrefix) Then Return ""
         Try
             lAttrValue = EscapingServices.decodeUTF8Base64(lAttrValue.Substring(cPACKAttrPrefixLength))
         Catch e As Exception

@@ -522,8 +522,8 @@ Public Class BExXMLShared
 
     If Not lNode Is Nothing Then
       If lNode.GetType Is GetType(XmlElement) Then
-        ' Elements are always overwritten and reported as changed; only non-element nodes are
-        ' compared first.
+        ' Elements are compared by their text, other nodes by their value.
+        If lNode.InnerText = iValue Then Return False
         lNode.InnerText = iValue
       Else
         If lNode.Value = iValue Then
@@ -1055,6 +1055,8 @@ Public Class BExXMLShared
 
     Public Shared Function GetChildValueBool(ByVal iEL As XmlElement, ByVal iName As String, ByVal iDefault As Boolean) As Boolean
       Dim ltempstr As String = GetChildValue(iEL, iName)
+      ' Missing or empty values give iDefault.
+      If ltempstr = String.Empty Then Return iDefault
       Return BExTypeConversions.StringToBool(ltempstr)
     End Function
 

@@ -77,6 +77,8 @@ Public Class PackingTests
 
         lEl.setAttribute("n", "42", 1)
         Assert.Equal("", BExXMLDoc.getPackedAttributeStringValue(lEl, "n"))
+        Assert.Equal("", BExXMLDoc.getPackedAttributeStringValue(lEl, "missing"))
+        Assert.False(BExXMLDoc.isPackedAttribute(lEl, "missing"))
         lEl.setAttribute("bad", "4x", 1)
         Assert.Equal(42, HTMLDOMServices.GetAttributeSafeInt(lEl, "n", 7))
         Assert.Equal(7, HTMLDOMServices.GetAttributeSafeInt(lEl, "missing", 7))

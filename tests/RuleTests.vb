@@ -2,7 +2,7 @@ Public Class RuleTests
     Inherits RootFolderTest
 
     Private Sub WriteChainRule()
-        WriteFile("rules/chain.txt", "rem a then b" & vbLf & "msxsl RULEINPUT a.xsl -o temporary1.xml" & vbLf & "msxsl temporary1.xml b.xsl -o RULEOUTPUT tag='B'")
+        WriteFile("rules/chain.txt", "rem a then b" & vbLf & "msxsl RULEINPUT a.xsl -o temporary1.xml" & vbLf & "msxsl temporary1.xml b.xsl -o RULEOUTPUT tag='B'" & vbLf & "copy a b")
         WriteFile("rules/a.xsl", Xsl("<a><xsl:copy-of select='/in/*'/></a>"))
         WriteFile("rules/b.xsl", Xsl("<xsl:element name='{$tag}'><xsl:copy-of select='/a'/></xsl:element>", "tag"))
     End Sub
@@ -14,6 +14,8 @@ Public Class RuleTests
         Dim lIn As New BExXMLDoc
         lIn.LoadFile("in.xml")
         Assert.Equal("<B><a><x /></a></B>", lIn.TransformByRule("rules/chain.txt").OuterXml)
+        WriteFile("rules/rem.txt", "rem no steps")
+        Assert.Same(lIn, lIn.TransformByRule("rules/rem.txt"))
 
         Dim lArgs As New BExXSLTArgumentList(New String() {"RULEINPUT", "in.xml", "tag", "C"})
         Assert.Equal("<C><a><x /></a></C>", BExXThree.ExecuteRule("rules/chain.txt", Nothing, lArgs).OuterXml)

@@ -39,6 +39,8 @@ Public Class TransformTests
 
     <Fact>
     Public Sub J4_Transform_NONXML_GivesTextDoc()
+        ' A file named temp under the root leaves no room for a temp folder; the text needs none.
+        WriteFile("temp", "")
         Dim lArgs As New BExXSLTArgumentList
         lArgs.AddParam("n", "3")
         Dim lXsl As BExXMLDoc = Doc("<xsl:stylesheet version='1.0' xmlns:xsl='http://www.w3.org/1999/XSL/Transform'><xsl:output method='text'/><xsl:param name='n'/>" &

@@ -110,7 +110,7 @@ Public Class XMLSharedTests
         Assert.Equal(7, ABAPXML.GetChildValueInt(lRow, "N", 0))
         Assert.Equal(9, ABAPXML.GetChildValueInt(lRow, "T", 9))
         Assert.True(ABAPXML.GetChildValueBool(lRow, "FLAG", False))
-        Assert.False(ABAPXML.GetChildValueBool(lRow, "EMPTY", True))
+        Assert.True(ABAPXML.GetChildValueBool(lRow, "EMPTY", True))
     End Sub
 
     <Fact>
