@@ -577,7 +577,7 @@ Public Class BExXMLDoc
         ' The assert only reports. The check below still returns "" for a value that is missing
         ' or not packed.
         Trace.Assert(isPackedAttribute(lAttrValue))
-        If lAttrValue Is Nothing OrElse Not lAttrValue.StartsWith(cPACKAttrPrefix) Then Return ""
+        If Not isPackedAttribute(lAttrValue) Then Return ""
         Try
             lAttrValue = EscapingServices.decodeUTF8Base64(lAttrValue.Substring(cPACKAttrPrefixLength))
         Catch e As Exception
