@@ -37,11 +37,9 @@ Namespace BExXMLServices
         End Sub
 
         Public Sub XSLCmdParse(ByVal cmd As String, ByVal context As String, ByVal iEnvArgs As BExXSLTArgumentList)
-            Dim xsp, cmdlc As String
             ' Keywords are matched on a lowercased copy, while cmd keeps its case so file names
             ' and parameter values are not altered.
-            xsp = cmd.ToLower()
-            cmdlc = xsp
+            Dim cmdlc As String = cmd.ToLower()
 
             If cmdlc.StartsWith("rem") Then
                 cmdType = XSLCmdTypes.Skip
@@ -153,7 +151,6 @@ Namespace BExXMLServices
         ''' only if it contains "FILE", case-sensitive.
         ''' </summary>
         Public Function ReplaceStandardArgs(ByVal iInpString As String, ByVal cArgs As BExXSLTArgumentList, ByVal iName As String) As String
-            Dim lIndex As Integer = iName.IndexOf("FILE")
             If iName <> "" And iName.IndexOf("FILE") < 0 Then Return iInpString
 
             Dim lRCV As String
@@ -460,7 +457,7 @@ Namespace BExXMLServices
         Public Shared Property Document(ByVal fn As String) As BExXMLDoc
             Get
                 ' Reads go through ItemSafe without taking the lock that guards the setter.
-                Return CType(mXMLDocuments.ItemSafe(fn), BExXMLDoc)
+                Return mXMLDocuments.ItemSafe(fn)
             End Get
             Set(ByVal Value As BExXMLDoc)
                 ' Setting replaces any existing entry of the same name, so names stay unique.

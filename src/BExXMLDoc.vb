@@ -1,7 +1,6 @@
 Imports System.Xml.Xsl
 Imports System.Globalization
 Imports System.IO
-Imports sysAPPIO = System.IO
 Imports System.Xml
 Imports System.Xml.XPath
 Imports mshtml
@@ -437,7 +436,7 @@ Public Class BExXMLDoc
         BExFileServices.CreatePathFull(BExFileServices.ExtractPath(Fullfn))
         ' FileMode.Create truncates an existing file. The directory is created first, so missing
         ' folders do not make Open fail.
-        Dim lxw As XmlTextWriter = New XmlTextWriter(sysAPPIO.File.Open(Fullfn, sysAPPIO.FileMode.Create), System.Text.Encoding.UTF8)
+        Dim lxw As XmlTextWriter = New XmlTextWriter(File.Open(Fullfn, FileMode.Create), System.Text.Encoding.UTF8)
         If iIndent Then
             lxw.Formatting = Formatting.Indented
             lxw.Indentation = 2

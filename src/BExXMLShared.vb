@@ -174,7 +174,6 @@ Public Class BExXMLShared
   Public Shared Sub StripComments(ByVal iNode As XmlNode)
     ' Comments are stripped from the whole owner document, not only below iNode. iNode must not be
     ' the document itself, which has no OwnerDocument.
-    Dim lDoc As XmlDocument = iNode.OwnerDocument
     StripCommentsOnChildren(iNode.OwnerDocument)
   End Sub
 
@@ -781,8 +780,7 @@ Public Class BExXMLShared
   ''' Builds a positional path from iXMLRoot down to iXMLTarget, e.g. "a[1]/b[2]".
   ''' </summary>
   Public Shared Function ConstructXPATH(ByVal iXMLTarget As XmlNode, ByVal iXMLRoot As XmlNode) As String
-    Dim iXPATHBelow As String = String.Empty
-    Dim lreturn As String = ConstructCPath(iXMLRoot, iXMLTarget, iXPATHBelow)
+    Dim lreturn As String = ConstructCPath(iXMLRoot, iXMLTarget, String.Empty)
     If BExTrace.TrcApp.TraceVerbose Then
     End If
     Return lreturn
