@@ -338,17 +338,17 @@ Namespace BExXMLServices
                 ' ReplaceStandardArgs can use them.
                 iArgs.AddParam("CONTEXTBWURI", "", "bwcontexturi://")
                 iArgs.AddParam("ROOTBWURI", "", "bwrooturi://")
-                Dim iRuleInput As String = iArgs.GetParam("RULEINPUT", "")
-                If iRuleInput Is Nothing OrElse iRuleInput Is "" Then
+                Dim lRuleInput As String = iArgs.GetParam("RULEINPUT", "")
+                If lRuleInput Is Nothing OrElse lRuleInput Is "" Then
                     ' RULEINPUT falls back to the source document's URN only when the caller gave
                     ' none and the URN is non-empty.
                     If Not iSource Is Nothing AndAlso iSource.URN <> "" Then
                         iArgs.AddParam("RULEINPUT", "", iSource.URN)
                     End If
                 End If
-                Dim iTR As TextReader
+                Dim lRuleReader As TextReader
                 Try
-                    iTR = BExFileServices.GetTextReader(fn)
+                    lRuleReader = BExFileServices.GetTextReader(fn)
                 Catch fileex As FileNotFoundException
                     BExTrace.Write("Ex" & fn & fileex.ToString())
                     If BExTrace.TrcBatch.TraceVerbose Then
@@ -368,15 +368,15 @@ Namespace BExXMLServices
 
                 Dim cCommands As New BExXMLCommands
                 Try
-                    While (iTR.Peek() >= 0)
+                    While (lRuleReader.Peek() >= 0)
                         ' Every line is parsed with the rule file's directory as context. Lines
                         ' that parse to Skip are dropped.
-                        cmd = BExXSLCommand.GetCommand(iTR.ReadLine(), BExFileServices.ExtractPath(fn), iArgs)
+                        cmd = BExXSLCommand.GetCommand(lRuleReader.ReadLine(), BExFileServices.ExtractPath(fn), iArgs)
                         If cmd Is Nothing Then Continue While
                         cCommands.Add(cmd)
                     End While
                 Finally
-                    iTR.Close()
+                    lRuleReader.Close()
                 End Try
 
                 Return BExXThree.XMLExec(cCommands, iSource, iArgs, iNonXML)

@@ -284,10 +284,10 @@ Public Class BExXMLDoc
                     ' Each argument key must have the form "namespace:name", split at its last
                     ' colon. For example, "ns:mode" gives namespace "ns" and name "mode". A key
                     ' without a colon fails, and the error is rethrown as BExXMLServiceException.
-                    For Each LKVP As DictionaryEntry In iArgs.Keys
-                        Dim lNS As String = CStr(LKVP.Key).Substring(0, CStr(LKVP.Key).LastIndexOf(":"c))
-                        Dim lKey As String = CStr(LKVP.Key).Substring(CStr(LKVP.Key).LastIndexOf(":"c) + 1)
-                        lXSLTP.addParameter(lKey, LKVP.Value, lNS)
+                    For Each lEntry As DictionaryEntry In iArgs.Keys
+                        Dim lNS As String = CStr(lEntry.Key).Substring(0, CStr(lEntry.Key).LastIndexOf(":"c))
+                        Dim lKey As String = CStr(lEntry.Key).Substring(CStr(lEntry.Key).LastIndexOf(":"c) + 1)
+                        lXSLTP.addParameter(lKey, lEntry.Value, lNS)
                     Next
                     lXSLTP.input = lXML
                     lXSLTP.transform()
@@ -707,7 +707,7 @@ Public Class BExXMLDoc
 
     Private Sub PackXML_PACKITPREVSIB(Optional ByVal iPackStr As String = CPackTagName)
         Dim lColl As XmlNodeList = Me.GetElementsByTagName(CPackPrevSibTagName, CBINamespaceURI)
-        Dim C As New StringWriter
+        Dim lFollowing As New StringWriter
         ' Nur bei den ersten rein, hello World
         Dim lV As String
         Dim lN As XmlNode
@@ -721,12 +721,12 @@ Public Class BExXMLDoc
                 lV = lN.InnerXml
                 Dim lP As XmlNode = lN.NextSibling
                 ' The buffer is shared across runs, so it is emptied before each run.
-                C.GetStringBuilder.Length = 0
+                lFollowing.GetStringBuilder.Length = 0
                 While Not (lP Is Nothing) AndAlso lP.LocalName = CPackPrevSibTagName AndAlso lP.NamespaceURI = CBINamespaceURI
-                    C.Write(lP.InnerXml)
+                    lFollowing.Write(lP.InnerXml)
                     lP = lP.NextSibling
                 End While
-                lV = EscapingServices.EncStringUTF7(lV & C.GetStringBuilder.ToString)
+                lV = EscapingServices.EncStringUTF7(lV & lFollowing.GetStringBuilder.ToString)
                 If lN.PreviousSibling Is Nothing Then
                     If BExTrace.TrcBatch.TraceVerbose Then
                     End If

@@ -15,16 +15,16 @@ Namespace BExXMLServices
         Public Sub New()
         End Sub
 
-        Public Sub New(ByVal u As String)
-            mContextDir = u
+        Public Sub New(ByVal iContextDir As String)
+            mContextDir = iContextDir
         End Sub
 
-        Public Sub New(ByVal u As XsltArgumentList)
-            SetArgs(u)
+        Public Sub New(ByVal iArgs As XsltArgumentList)
+            SetArgs(iArgs)
         End Sub
 
-        Public Sub SetArgs(ByVal u As XsltArgumentList)
-            mContextDir = CType(u.GetParam("CONTEXTDIR", ""), String)
+        Public Sub SetArgs(ByVal iArgs As XsltArgumentList)
+            mContextDir = CType(iArgs.GetParam("CONTEXTDIR", ""), String)
         End Sub
 
         Public Overrides Function GetEntity(ByVal absoluteUri As System.Uri, ByVal role As String, ByVal ofObjectToReturn As System.Type) As Object

@@ -209,14 +209,14 @@ Public Class BExXMLShared
   End Sub
 
   Public Shared Function IndentString(ByVal iNode As XmlNode) As String
-    Dim lStringATOR As New System.IO.StringWriter
-    Dim lXMLTR As New XmlTextWriter(lStringATOR)
-    lXMLTR.Formatting = Formatting.Indented
-    lXMLTR.Indentation = 2
-    iNode.WriteTo(lXMLTR)
+    Dim lStringWriter As New System.IO.StringWriter
+    Dim lXMLWriter As New XmlTextWriter(lStringWriter)
+    lXMLWriter.Formatting = Formatting.Indented
+    lXMLWriter.Indentation = 2
+    iNode.WriteTo(lXMLWriter)
     ' Flushed before reading, so the StringWriter holds everything written.
-    lXMLTR.Flush()
-    Return lStringATOR.ToString
+    lXMLWriter.Flush()
+    Return lStringWriter.ToString
   End Function
 
 
@@ -1190,22 +1190,21 @@ Public Class BExXMLShared
         mStrCount = ""
         CollectionCount = 0 'this is irrelevant in this context
 
-        Dim ltempi As Integer = i.IndexOf("[")
+        Dim lOpen As Integer = i.IndexOf("[")
         ' AttribString stays Nothing unless the step has a bracketed predicate. In VB, = treats
         ' Nothing and "" as equal, so the String.Empty tests on it still hold.
         mAttribString = Nothing ' this is a string that is never nothing only empty or not
 
-        If Not ltempi = -1 Then
+        If Not lOpen = -1 Then
           ' Step forms are "name", "@name", "name[@a='v']", "name[3]" and "name[@a='v'][3]". With
           ' two brackets, the first holds the attribute predicate and the second the count.
-          Dim lsecond As Integer = i.IndexOf("[", ltempi + 1)
-          If Not lsecond = -1 Then
-            Dim l3rd As Integer = i.IndexOf("]", ltempi)
-            mAttribString = i.Substring(ltempi + 1, l3rd - ltempi - 1)
+          Dim lSecondOpen As Integer = i.IndexOf("[", lOpen + 1)
+          If Not lSecondOpen = -1 Then
+            Dim lClose As Integer = i.IndexOf("]", lOpen)
+            mAttribString = i.Substring(lOpen + 1, lClose - lOpen - 1)
 
-            mStrElement = i.Substring(0, ltempi)
-            ltempi = lsecond
-            mStrCount = i.Substring(ltempi)
+            mStrElement = i.Substring(0, lOpen)
+            mStrCount = i.Substring(lSecondOpen)
             XPNodeType = EnumXPNodeType.collection
             ' The count must be a plain integer: "[3]" gives 3, while "[last()]" throws
             ' FormatException.
@@ -1213,15 +1212,15 @@ Public Class BExXMLShared
 
           Else
             '@ adtl. signifies attribute node
-            If i(ltempi + 1) = "@" Then
+            If i(lOpen + 1) = "@" Then
               ' Drops both brackets, assuming "]" is the last character, so "p[@n='x']" keeps
               ' "@n='x'".
-              mAttribString = i.Substring(ltempi + 1, i.Length - ltempi - 2)
+              mAttribString = i.Substring(lOpen + 1, i.Length - lOpen - 2)
               XPNodeType = EnumXPNodeType.node 'node list
-              mStrElement = i.Substring(0, ltempi)
+              mStrElement = i.Substring(0, lOpen)
             Else
-              mStrElement = i.Substring(0, ltempi)
-              mStrCount = i.Substring(ltempi)
+              mStrElement = i.Substring(0, lOpen)
+              mStrCount = i.Substring(lOpen)
               XPNodeType = EnumXPNodeType.collection
               CollectionCount = Integer.Parse(mStrCount.Substring(1, mStrCount.Length - 2))
             End If
