@@ -185,21 +185,22 @@ Public Class BExXMLDoc
 
 
     Public Overloads Sub Load(ByVal fn As String)
+        Dim fullfn As String = BExFileServices.ResolveFilename(fn)
         Try
-            MyBase.Load(BExFileServices.ResolveFilename(fn))
+            MyBase.Load(fullfn)
         Catch e As System.IO.FileNotFoundException
             e.ToString()
             BExTrace.Write("FileNotFoundException Filename:" & e.FileName & " " & e.ToString)
             If BExFileServices.forceReloadFile(fn) Then
-                MyBase.Load(BExFileServices.ResolveFilename(fn))
+                MyBase.Load(fullfn)
             End If
         Catch e As XmlException
             e.ToString()
             BExTrace.Write("XMLException Filename:" & fn & " " & e.ToString)
             If BExFileServices.forceReloadFile(fn) Then
-                MyBase.Load(BExFileServices.ResolveFilename(fn))
+                MyBase.Load(fullfn)
             End If
-            BExXThree.StdException("XMLException", e, BExFileServices.ResolveFilename(fn))
+            BExXThree.StdException("XMLException", e, fullfn)
         End Try
         ' This assignment goes through the URN setter. That caches the document under the
         ' unresolved name fn and clears OrigOnDisk when the key changes.
